@@ -10,8 +10,8 @@ Public Class Connection_Control
     ''' These paths are built when the instance is created, so the shared TempDir must be set before
     ''' New.
     ''' </summary>
-    Dim OutPutFileName As String = TempDir & "quavitor\DdeOutPut{0}.txt"
-    Dim CloseConnectionFileName As String = TempDir & "quavitor\haltrans.txt"
+    Dim OutPutFileName As String = TempDir & "quavitor/DdeOutPut{0}.txt"
+    Dim CloseConnectionFileName As String = TempDir & "quavitor/haltrans.txt"
     Dim fs As IO.FileStream
     Dim sr As IO.StreamReader
     Dim NeededUpdateList As New List(Of String)
@@ -180,7 +180,7 @@ Public Class Connection_Control
         RaiseEvent ConnectionStatusChanged(ConnectStatus.disconnected)
     End Sub
     Public Function GetBondsList()
-        Dim FileName As String = TempDir & "quavitor\BondList.csv"
+        Dim FileName As String = TempDir & "quavitor/BondList.csv"
         fs = New IO.FileStream(FileName, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite)
         sr = New IO.StreamReader(fs)
         Dim Line As String
@@ -312,7 +312,7 @@ Public Class Connection_Control
         Return ret
     End Function
     Public Function GetBondFieldsList()
-        Dim FileName As String = TempDir & "quavitor\DdeFields.csv"
+        Dim FileName As String = TempDir & "quavitor/DdeFields.csv"
         fs = New IO.FileStream(FileName, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite)
         sr = New IO.StreamReader(fs)
         Dim Line As String

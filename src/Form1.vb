@@ -100,6 +100,9 @@ Public Class Form1
     End Sub
 
     Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        ' Mono raises Load again whenever the handle is recreated (ShowInTaskbar in Form1_Resize).
+        Static Loaded As Boolean
+        If Loaded Then Exit Sub Else Loaded = True
         ContextMenu1.MenuItems.Add("E&xit", AddressOf ExitWin)
         ShowTrayIcon()
         btn_StartDDE.Enabled = False
@@ -211,27 +214,27 @@ Public Class Form1
         Dim BMP As New Bitmap(My.Resources._200)
 
         Select Case Status
-            Case Connection_Control.ConnectStatus.Cleaning
+            Case Connection_Control.ConnectStatus.Init
                 BMP = New Bitmap(My.Resources._201)
                 lbl_ConnStaus.Text = "מאתחל תקשורת"
-            Case Connection_Control.ConnectStatus.HotLinking
+            Case Connection_Control.ConnectStatus.connecting
                 BMP = New Bitmap(My.Resources._202)
                 lbl_ConnStaus.Text = "יצירת חיבור חם"
             Case Connection_Control.ConnectStatus.Connected
                 BMP = New Bitmap(My.Resources._203)
                 lbl_ConnStaus.Text = "תקשורת מחוברת"
-            Case Connection_Control.ConnectStatus.Disconnecting
+            Case Connection_Control.ConnectStatus.closeing
                 lbl_ConnStaus.Text = "ניתוק תקשורת"
             Case Connection_Control.ConnectStatus.Disconnected
                 lbl_ConnStaus.Text = "תקשורת מנותקת"
 
-            Case Connection_Control.ConnectStatus.Initilizing
+            Case Connection_Control.ConnectStatus.RunSnapShot
                 lbl_ConnStaus.Text = "מריץ חיבור ראשוני"
             ' These states close the connection but keep the iConn reference, so Timer1 keeps
             ' reading its counts, and the status label is left as it was.
-            Case Connection_Control.ConnectStatus.Initilized, Connection_Control.ConnectStatus.Failed
+            Case Connection_Control.ConnectStatus.errInit, Connection_Control.ConnectStatus.errSnapShot, Connection_Control.ConnectStatus.errConn
                 iConn.close(True)
-            Case Connection_Control.ConnectStatus.NotInstalled
+            Case Connection_Control.ConnectStatus.errHotAdvisesConn
                 iConn.close(True)
             Case Else
                 lbl_ConnStaus.Text = "תקשורת " & Status.ToString
