@@ -100,7 +100,7 @@ Public Class Form1
     End Sub
 
     Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        ' Mono raises Load again whenever the handle is recreated (ShowInTaskbar in Form1_Resize).
+        ' Runs once: Mono raises Load again whenever the handle is recreated (ShowInTaskbar in Form1_Resize).
         Static Loaded As Boolean
         If Loaded Then Exit Sub Else Loaded = True
         ContextMenu1.MenuItems.Add("E&xit", AddressOf ExitWin)
