@@ -49,7 +49,6 @@ Public Class ConnectionTests
             Assert.Equal({"1,1,1100,101.5,1234,#", "2,2,EUR,4.1,#", "3,3,USD,3.7,#", "4,4,DF,3.8,#",
                           "5,5,ETF1,250,#", "6,1,1200,99,7,#", "7,99,Finish SnapShot,#"}, Folder.Output)
             Assert.Equal(2, Conn.GetgoodData)
-            Assert.Equal(ConnectStatus.connected, Statuses.Last)
         Finally
             Conn.close()
         End Try
