@@ -86,11 +86,12 @@ Public Class Form1
     Dim ContextMenu1 As New ContextMenu
 
     ''' <summary>
-    ''' Only a close with isExitWin set goes through. Any other close is cancelled and the form
-    ''' drops to the tray, so every exit path must set isExitWin before calling Me.Close.
+    ''' A close with isExitWin set, or one that the user did not ask for (shutdown, logoff,
+    ''' Application.Exit), goes through. A user's close is cancelled and the form drops to the tray,
+    ''' so every exit path of the program's own must set isExitWin before calling Me.Close.
     ''' </summary>
     Private Sub Form1_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
-        If isExitWin = True Then
+        If isExitWin = True OrElse e.CloseReason <> CloseReason.UserClosing Then
             CloseConnection()
             e.Cancel = False
         Else
