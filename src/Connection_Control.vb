@@ -173,6 +173,9 @@ Public Class Connection_Control
                 Hot_DDE.DDE_StopAllAdvises()
                 Hot_DDE.Dispose()
             End If
+        ElseIf wf IsNot Nothing Then
+            ' With no hot connection (OnlySnapshot, or a failed init) the writer is closed here.
+            wf.Close()
         End If
         If Cold_DDE IsNot Nothing Then
             Cold_DDE.Dispose()

@@ -161,11 +161,13 @@ Class DDE_Control
 
     ''' <summary>
     ''' Uninitialize runs only after a successful disconnect. When the instance never connected,
-    ''' nothing is released here.
+    ''' it is uninitialized at once.
     ''' </summary>
     Public Sub Dispose()
         If IsConnected Then
             If DDE_Disconnect() Then DDE_Uninit()
+        Else
+            DDE_Uninit()
         End If
     End Sub
 #End Region

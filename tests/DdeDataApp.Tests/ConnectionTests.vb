@@ -126,6 +126,14 @@ Public Class ConnectionTests
         Conn.close()
         Assert.Equal({"1,-99,Cannaot Init2,#"}, Folder.Output)
         Assert.Equal({ConnectStatus.Init, ConnectStatus.errInit}, Statuses.Take(2).ToArray)
+
+        ' Stop DDE and Start DDE, more times than the stand-in has DDEML instances, then the provider comes up.
+        For i = 1 To 64
+            Start(ConnectType.Megama).close()
+        Next
+        Folder.Provider("Megama.tbl.dde", "1100F1=1", "1100F2=2")
+        Start(ConnectType.Megama, True).close()
+        Assert.Equal({"1,1,1100,1,2,#", "2,99,Finish SnapShot,#"}, Folder.Output)
     End Sub
 
     <Fact>
