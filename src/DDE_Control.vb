@@ -310,8 +310,9 @@ Class DDE_Control
             ' alone.
             If (Not g_lInstID = 0) Then
                 success = DdeUninitialize(g_lInstID)
-                DCB = Nothing
                 If success Then
+                    ' Released only now: after a failed uninitialize DDEML still holds the callback.
+                    DCB = Nothing
                     LastMsg = "DDE_Uninit() uninitialize success." & vbCr & vbLf
                     'Reinitialize globals.
                     g_lInstID = 0
@@ -535,7 +536,7 @@ Class DDE_Control
 
                 If OnlyRead Then
                     Dim UnicodePtr As IntPtr = IntPtr.Zero
-                    DataHnd = DdeClientTransaction(XTYP_POKE, UnicodePtr, g_hDDEConv, hItem, CF_TEXT, XTYP_ADVSTART, TimeOutAdvice, lRes)
+                    DataHnd = DdeClientTransaction(UnicodePtr, 0, g_hDDEConv, hItem, CF_TEXT, XTYP_ADVSTART, TimeOutAdvice, lRes)
                 Else
                     DataHnd = DdeClientTransaction(IntPtr.Zero, 0, g_hDDEConv, hItem, CF_TEXT, XTYP_ADVSTART, TimeOutAdvice, lRes)
                 End If
@@ -601,6 +602,7 @@ Class DDE_Control
 
             Return DataHnd
         Catch ee As Exception
+            If hItem <> Nothing Then DdeFreeStringHandle(g_lInstID, hItem)
             If StopAdviseErrorCount = 20 Then
                 TimeOutAdvice = 2
                 StopAdviseErrorCount = 21
@@ -704,7 +706,7 @@ Class DDE_Control
                                 lResult = DdeGetData(hData, Data, Data.Length, 0)
 
                                 'check item value
-                                Dim ItemValue = System.Text.Encoding.ASCII.GetString(Data)
+                                Dim ItemValue = System.Text.Encoding.GetEncoding(1255).GetString(Data)
                                 Data = Nothing
 
                                 ' Only a change from the last reported item and value pair raises
@@ -723,6 +725,7 @@ Class DDE_Control
                                 Log_Control.Write2Log("DDECallback XTYP_ADVDATA Err : " & ee.Message & " | Place : " & ee.StackTrace, True, True)
                             End Try
                         End SyncLock
+                        Return New IntPtr(DDE_FACK)
                     End If
                 Case XTYP_ADVSTART
                 Case XTYP_ADVSTOP
@@ -749,8 +752,9 @@ Class DDE_Control
 
             End Select
 
-            ' Every handled type answers zero. The exception path falls out of the function with
-            ' its default value, which is also IntPtr.Zero.
+            ' Advise data taken while hot answers DDE_FACK above; every other type answers zero. The
+            ' exception path falls out of the function with its default value, which is also
+            ' IntPtr.Zero.
             Return IntPtr.Zero
 
         Catch ee As Exception

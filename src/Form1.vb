@@ -73,6 +73,7 @@ Public Class Log_Control
             End SyncLock
         Catch ex As Exception
             MsgBox("שגיאה בעת כתיבת לוג : " & ex.Message & " Place :" & ex.StackTrace)
+            Return False
         End Try
         Return True
     End Function
