@@ -9,8 +9,7 @@ Public Class Files_Control
         Try
             If File.Exists(FileFullPath) = True Then
                 Dim thisFile As New System.IO.FileInfo(FileFullPath)
-                Dim Fsize = thisFile.Length
-                Return Fsize
+                Return thisFile.Length
             Else
                 Return -1
             End If
@@ -200,8 +199,7 @@ Public Class Form1
         _trayIcon = New NotifyIcon
         Dim BMP As New Bitmap(My.Resources._200)
         Dim hIcon As IntPtr = BMP.GetHicon
-        Dim ctmpshtrayicon As Icon = Icon.FromHandle(hIcon)
-        _trayIcon.Icon = ctmpshtrayicon
+        _trayIcon.Icon = Icon.FromHandle(hIcon)
         _trayIcon.ContextMenu = Me.ContextMenu1
         _trayIcon.Visible = True
     End Sub
@@ -243,8 +241,7 @@ Public Class Form1
         End Select
 
         Dim hIcon As IntPtr = BMP.GetHicon
-        Dim ctmpshtrayicon As Icon = Icon.FromHandle(hIcon)
-        _trayIcon.Icon = ctmpshtrayicon
+        _trayIcon.Icon = Icon.FromHandle(hIcon)
 
     End Sub
 
