@@ -403,9 +403,8 @@ Class DDE_Control
         Try
             ' The reply is decoded with code page 1255, while item names are sent with CP_WINANSI.
             ' Line breaks are removed anywhere in the value, not only at the ends.
-            Dim result = System.Text.Encoding.GetEncoding(1255) _
+            Return System.Text.Encoding.GetEncoding(1255) _
                 .GetString(myRequest(item, CF_TEXT)).Trim.Replace(Environment.NewLine, "")
-            Return result
         Catch ee As Exception
             Log_Control.Write2Log("iDDE myRequest1 Err : " & ee.Message, True, True)
             ' Both an empty reply and any failure come back as an empty string, so callers cannot
@@ -535,8 +534,7 @@ Class DDE_Control
             If g_hDDEConv Then
 
                 If OnlyRead Then
-                    Dim UnicodePtr As IntPtr = IntPtr.Zero
-                    DataHnd = DdeClientTransaction(UnicodePtr, 0, g_hDDEConv, hItem, CF_TEXT, XTYP_ADVSTART, TimeOutAdvice, lRes)
+                    DataHnd = DdeClientTransaction(IntPtr.Zero, 0, g_hDDEConv, hItem, CF_TEXT, XTYP_ADVSTART, TimeOutAdvice, lRes)
                 Else
                     DataHnd = DdeClientTransaction(IntPtr.Zero, 0, g_hDDEConv, hItem, CF_TEXT, XTYP_ADVSTART, TimeOutAdvice, lRes)
                 End If
