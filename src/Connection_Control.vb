@@ -136,12 +136,12 @@ Public Class Connection_Control
             ' Hot_DDE is Nothing when OnlySnapshot is set; the Catch then turns the failure into
             ' False.
             If Hot_DDE.IsConnected = True Then
-                Dim chkc As Integer = 0
+                Dim FailuresInARow As Integer = 0
                 For Each Key In BondsListDic.Keys
-                    ' chkc counts consecutive failures, and any success resets it. The 16th
-                    ' failure in a row aborts.
-                    If Hot_DDE.DDE_StartAdvise(Key, False) Then chkc = 0 Else chkc += 1
-                    If chkc > 15 Then
+                    ' FailuresInARow counts consecutive failures, and any success resets it. The
+                    ' 16th failure in a row aborts.
+                    If Hot_DDE.DDE_StartAdvise(Key, False) Then FailuresInARow = 0 Else FailuresInARow += 1
+                    If FailuresInARow > 15 Then
                         RaiseEvent ConnectionStatusChanged(ConnectStatus.errHotAdvisesConn)
                         write2File("-99,Bad Too Much Start Advise", True)
                         Return False
@@ -294,7 +294,7 @@ Public Class Connection_Control
         ' good lines in a row (the 11th). Once more than 100 bad reads pile up, every further bad
         ' read returns "Error" until that reset happens.
         If bondLine.Length > 0 AndAlso Not bondLine.Contains("ERROR") Then
-            ret = 1 & "," & FixedKey & "," & bondLine
+            ret = ConnectDataType.Bond & "," & FixedKey & "," & bondLine
             iGetgoodData += 1
             iGoodDataChecked += 1
             If iGoodDataChecked > 10 Then
