@@ -163,7 +163,6 @@ Public Class Connection_Control
             Hot_DDE.IsHot = False
             If Not fs Is Nothing Then fs.Close()
             If Not sr Is Nothing Then sr.Close()
-            If Not wf Is Nothing Then wf.Close()
             For l = 1 To 50
                 Application.DoEvents()
             Next
@@ -173,10 +172,9 @@ Public Class Connection_Control
                 Hot_DDE.DDE_StopAllAdvises()
                 Hot_DDE.Dispose()
             End If
-        ElseIf wf IsNot Nothing Then
-            ' With no hot connection (OnlySnapshot, or a failed init) the writer is closed here.
-            wf.Close()
         End If
+        ' Closed with or without a hot connection (OnlySnapshot, or a failed init).
+        If Not wf Is Nothing Then wf.Close()
         If Cold_DDE IsNot Nothing Then
             Cold_DDE.Dispose()
         End If
