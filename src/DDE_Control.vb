@@ -533,11 +533,7 @@ Class DDE_Control
             ' method returns False.
             If g_hDDEConv Then
 
-                If OnlyRead Then
-                    DataHnd = DdeClientTransaction(IntPtr.Zero, 0, g_hDDEConv, hItem, CF_TEXT, XTYP_ADVSTART, TimeOutAdvice, lRes)
-                Else
-                    DataHnd = DdeClientTransaction(IntPtr.Zero, 0, g_hDDEConv, hItem, CF_TEXT, XTYP_ADVSTART, TimeOutAdvice, lRes)
-                End If
+                DataHnd = DdeClientTransaction(IntPtr.Zero, 0, g_hDDEConv, hItem, CF_TEXT, XTYP_ADVSTART, TimeOutAdvice, lRes)
 
                 'Success.
                 If DataHnd Then
